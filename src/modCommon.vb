@@ -68,20 +68,6 @@ Module modCommon
     Public Const col_UserName As Integer = 1
     Public Const col_Convert As Integer = 2
 
-    Private Declare Ansi Function WritePrivateProfileString Lib "kernel32.dll" Alias "WritePrivateProfileStringA" ( _
-        ByVal lpApplicationName As String, _
-        ByVal lpKeyName As String, _
-        ByVal lpString As String, _
-        ByVal lpFileName As String) As Integer
-
-    Private Declare Ansi Function GetPrivateProfileString Lib "kernel32.dll" Alias "GetPrivateProfileStringA" ( _
-        ByVal lpApplicationName As String, _
-        ByVal lpKeyName As String, _
-        ByVal lpDefault As String, _
-        ByVal lpReturnedString As String, _
-        ByVal nSize As Integer, _
-        ByVal lpFileName As String) As Integer
-
     ''' <summary>
     ''' Built once when the module loads and started from OnStart; it runs thValrorioConvert until the
     ''' service aborts it.

@@ -82,7 +82,7 @@ Shipment_Convert_Exit:
 
 		ShipmentConnString = ConnectionString_Get("Source", sUserIniFile, "Shipment", srcConnString)
 
-		sSqlShipment = IniValue_Get("Shipment", "Sql", , sUserIniFile)
+		sSqlShipment = IniValue_Get("Shipment", "Sql", "", sUserIniFile)
 		sSqlShipment = DateFormat_Replace(sSqlShipment)
 
 	End Sub
