@@ -158,6 +158,8 @@ Module modCommon
                 .AutoFlush = True                    'Auto flush after write all text
                 .Append = True                       'Always append to existing file 
                 .CustomLocation = sAppPath & "\Log" 'Path of log
+                .Location = Logging.LogFileLocation.Custom
+                My.Computer.FileSystem.CreateDirectory(.CustomLocation)
             End With
 
             With tlErrLogFile
@@ -165,6 +167,8 @@ Module modCommon
                 .AutoFlush = True                    'Auto flush after write all text
                 .Append = True                       'Always append to existing file 
                 .CustomLocation = sAppPath & "\ErrLog" 'Path of log
+                .Location = Logging.LogFileLocation.Custom
+                My.Computer.FileSystem.CreateDirectory(.CustomLocation)
             End With
         Catch ex As Exception
             ErrorLog_Write(ex, sAppPath)
@@ -742,6 +746,9 @@ Module modCommon
                     iDeleteCount = 0
 
                     TraceLog_Write(sCode, sDesc)
+                Case "Car", "Plan", "Shipment", "Invoice", "Batcher" '단계별 변환 건수. tracelog에 기록
+                    sLogValue = "전체:" & iDataCount & " 입력:" & iInsertCount & " 수정:" & iUpdateCount & " 삭제:" & iDeleteCount
+                    TraceLog_Write(sDesc, sLogValue)
                 Case Else
             End Select
 

@@ -1,4 +1,6 @@
 Imports System.Data
+Imports System.Diagnostics
+Imports System.Threading
 Imports MySqlConnector
 
 ' The module globals of JalteVia are shared, so the tests run one at a time.
@@ -52,6 +54,28 @@ Friend Module TestEnv
             Next
         End If
         Return sDir
+    End Function
+
+    Friend Function Until(ByVal condition As Func(Of Boolean), ByVal iSeconds As Integer) As Boolean
+        Dim dEnd As DateTime = Now.AddSeconds(iSeconds)
+        While Now < dEnd
+            If condition() Then Return True
+            Thread.Sleep(250)
+        End While
+        Return condition()
+    End Function
+
+    ' The service of sDir under Mono's service host, as README starts it, until bDone; then the host
+    ' stops it. Returns whether the process ended.
+    Friend Function Service_Run(ByVal sDir As String, ByVal bDone As Func(Of Boolean)) As Boolean
+        File.Copy("/usr/lib/mono/4.5/mono-service.exe", Path.Combine(sDir, "mono-service.exe"))
+        Dim sLock As String = Path.Combine(sDir, "lock")
+        ' The host runs until it is stopped; its console goes to a file, not to the test's output.
+        Dim host As Process = Process.Start("sh", String.Format("-c ""mono {0}/mono-service.exe -d:{0} -l:{1} {0}/JalteVia.exe > {0}/console.txt 2>&1""", sDir, sLock))
+        Until(bDone, 60)
+        Until(Function() File.Exists(sLock), 10)
+        Process.Start("kill", File.ReadAllText(sLock).Trim()).WaitForExit()
+        Return host.WaitForExit(30000)
     End Function
 
     ' One pass of the program over the customers of sDir, in this process.
