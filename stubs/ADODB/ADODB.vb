@@ -3,7 +3,9 @@
 ' is handed on to MariaDB through MySqlConnector; a provider that cannot be had here fails at Open,
 ' as ADO does where a provider is not installed. Recordsets are client-side: every row is fetched
 ' at Open, so a command can run on the same connection while one is open.
-Imports System.Text.RegularExpressions
+' Jet's dBase IV reader (Provider=Microsoft.Jet.OLEDB.4.0;Extended Properties=dbase IV) reads each
+' *.dbf file of the Data Source folder, read only, into an in-memory SQLite database
+' (Mono.Data.Sqlite) as a table named after the file, and the SQL runs there.
 
 Public Enum ObjectStateEnum
     adStateClosed = 0
@@ -68,6 +70,14 @@ Public Class Connection
             csb.UserID = Part_Get(parts, "User ID")
             csb.Password = Part_Get(parts, "Password")
             DbConn = New MySqlConnector.MySqlConnection(csb.ConnectionString)
+        ElseIf String.Equals(sProvider, "Microsoft.Jet.OLEDB.4.0", StringComparison.OrdinalIgnoreCase) AndAlso _
+               String.Equals(Part_Get(parts, "Extended Properties"), "dbase IV", StringComparison.OrdinalIgnoreCase) Then
+            DbConn = New Mono.Data.Sqlite.SqliteConnection("Data Source=:memory:")
+            DbConn.Open()
+            For Each sFile As String In Directory.GetFiles(Part_Get(parts, "Data Source"))
+                If Path.GetExtension(sFile).ToLower() = ".dbf" Then Dbf_Load(sFile)
+            Next
+            Return
         Else
             Throw New InvalidOperationException("Provider cannot be found. It may not be properly installed. (" & sProvider & ")")
         End If
@@ -79,6 +89,46 @@ Public Class Connection
         parts.TryGetValue(sKey, sValue)
         Return sValue
     End Function
+
+    ' One dBase file: the header gives the record count, the header length and the record length;
+    ' field descriptors of 32 bytes follow up to 0x0D; records marked deleted ("*") are skipped.
+    ' Character fields are trimmed, numeric fields (N, F) are numbers.
+    Private Sub Dbf_Load(ByVal sFile As String)
+        Dim data As Byte() = File.ReadAllBytes(sFile)
+        Dim iCount As Integer = BitConverter.ToInt32(data, 4)
+        Dim iHeader As Integer = BitConverter.ToUInt16(data, 8)
+        Dim iRecord As Integer = BitConverter.ToUInt16(data, 10)
+        Dim names As New List(Of String)
+        Dim types As New List(Of Char)
+        Dim lengths As New List(Of Integer)
+        For iPos As Integer = 32 To iHeader - 2 Step 32
+            If data(iPos) = &HD Then Exit For
+            names.Add("""" & Encoding.ASCII.GetString(data, iPos, 11).Split(ChrW(0))(0).Trim() & """")
+            types.Add(ChrW(data(iPos + 11)))
+            lengths.Add(data(iPos + 16))
+        Next
+        Dim sTable As String = """" & Path.GetFileNameWithoutExtension(sFile) & """"
+        Execute("create table " & sTable & " (" & String.Join(", ", names) & ")")
+        Using cmd As DbCommand = Command_Create("insert into " & sTable & " values (" & String.Join(", ", names.Select(Function(n) "?")) & ")")
+            For iRow As Integer = 0 To iCount - 1
+                Dim iField As Integer = iHeader + iRow * iRecord
+                If data(iField) = AscW("*"c) Then Continue For
+                iField += 1
+                cmd.Parameters.Clear()
+                For i As Integer = 0 To names.Count - 1
+                    Dim sValue As String = Encoding.Default.GetString(data, iField, lengths(i)).Trim()
+                    iField += lengths(i)
+                    Dim prm As DbParameter = cmd.CreateParameter()
+                    prm.Value = sValue
+                    If types(i) = "N"c OrElse types(i) = "F"c Then
+                        prm.Value = If(sValue = "", DBNull.Value, CObj(Double.Parse(sValue, Globalization.CultureInfo.InvariantCulture)))
+                    End If
+                    cmd.Parameters.Add(prm)
+                Next
+                cmd.ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
 
     Public Sub Close()
         DbConn.Close()
