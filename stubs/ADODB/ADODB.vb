@@ -70,6 +70,7 @@ Public Class Connection
             csb.UserID = Part_Get(parts, "User ID")
             csb.Password = Part_Get(parts, "Password")
             DbConn = New MySqlConnector.MySqlConnection(csb.ConnectionString)
+            DbConn.Open()
         ElseIf String.Equals(sProvider, "Microsoft.Jet.OLEDB.4.0", StringComparison.OrdinalIgnoreCase) AndAlso _
                String.Equals(Part_Get(parts, "Extended Properties"), "dbase IV", StringComparison.OrdinalIgnoreCase) Then
             DbConn = New Mono.Data.Sqlite.SqliteConnection("Data Source=:memory:")
@@ -77,11 +78,9 @@ Public Class Connection
             For Each sFile As String In Directory.GetFiles(Part_Get(parts, "Data Source"))
                 If Path.GetExtension(sFile).ToLower() = ".dbf" Then Dbf_Load(sFile)
             Next
-            Return
         Else
             Throw New InvalidOperationException("Provider cannot be found. It may not be properly installed. (" & sProvider & ")")
         End If
-        DbConn.Open()
     End Sub
 
     Private Shared Function Part_Get(ByVal parts As Dictionary(Of String, String), ByVal sKey As String) As String
@@ -119,9 +118,10 @@ Public Class Connection
                     Dim sValue As String = Encoding.Default.GetString(data, iField, lengths(i)).Trim()
                     iField += lengths(i)
                     Dim prm As DbParameter = cmd.CreateParameter()
-                    prm.Value = sValue
                     If types(i) = "N"c OrElse types(i) = "F"c Then
                         prm.Value = If(sValue = "", DBNull.Value, CObj(Double.Parse(sValue, Globalization.CultureInfo.InvariantCulture)))
+                    Else
+                        prm.Value = sValue
                     End If
                     cmd.Parameters.Add(prm)
                 Next
