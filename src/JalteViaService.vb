@@ -75,8 +75,12 @@ Public Class JalteViaService
     End Sub
 
     Protected Overrides Sub OnStop()
+        ' The step under way sees bWorking False at its next row and ends; the pass holds th until
+        ' then, so the worker is aborted only between passes.
         bWorking = False
-        th.Abort()
+        SyncLock th
+            th.Abort()
+        End SyncLock
 
         Dim sVal As String
 

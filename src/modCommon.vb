@@ -90,11 +90,13 @@ Module modCommon
 #Region "JalteVia Execute"
     ''' <summary>
     ''' Endless loop: one full pass over all customers, then a pause. The thread only ends when
-    ''' OnStop aborts it.
+    ''' OnStop aborts it, which it does only while no pass holds th.
     ''' </summary>
     Private Sub thValrorioConvert()
         While (True)
-            ValrorioConvert()
+            SyncLock th
+                ValrorioConvert()
+            End SyncLock
             Thread.Sleep(iConvertInterval)
         End While
     End Sub
@@ -198,8 +200,8 @@ Module modCommon
                 ' Files that lack a customer name or a factory name are skipped and never
                 ' converted.
                 If valrorioCustName <> "" And valrorioFactName <> "" Then
-                    ' Removes every ".ini" in the name, matching case exactly.
-                    sValrorioUserName = sValrorioUserName.Replace(".ini", "")
+                    ' Removes every ".ini" in the name, in any case.
+                    sValrorioUserName = Replace(sValrorioUserName, ".ini", "", , , CompareMethod.Text)
                     iIndex = lvwFactory.Items.Add(sValrorioUserName).Index
                     With lvwFactory.Items.Item(iIndex).SubItems
                         .Add(valrorioCustName & "-" & valrorioFactName)
@@ -335,8 +337,9 @@ Module modCommon
 
         Try
             '2.1. Access(대상폴더/*.dbf) 삭제 : Mass Copy(파일전송) Object-SqlServer 화일(DBF) Source : foxpro(DB) 기존화일구조 : conv_ + (대상폴더-1 Level) Copy From
-            strFile = sdbHost_Source & "\*.*"
-            strFile = Dir(strFile)
+            ' Only the dBase tables go; an empty Host names no folder, and nothing is deleted.
+            strFile = sdbHost_Source & "\*.dbf"
+            strFile = If(sdbHost_Source = "", "", Dir(strFile))
             While strFile <> ""
                 sDestFileName = sdbHost_Source & "\" & strFile
                 My.Computer.FileSystem.DeleteFile(sDestFileName)
@@ -543,12 +546,13 @@ Module modCommon
                                 Replace("User ID=;", "User ID=valrorio_User;"). _
                                 Replace("Password=;", "Password=YOUR_PASSWORD;")
 
-            ' Separators are dropped, so yyyy-MM-dd or yyyy/MM/dd becomes yyyyMMdd.
-            dLastUpdate = IniValue_Get("Common", "LastUpdate", "", sIniFilename).Replace("-", "").Replace("/", "")
             'Target ConnectionString
 
             ' Import User : Plus 
             sUserIniFile = sAppPath & "\UserConfig\" & sUserIni & ".ini"
+            ' The customer's own LastUpdate, which AllData_Convert writes. Separators are dropped, so
+            ' yyyy-MM-dd or yyyy/MM/dd becomes yyyyMMdd.
+            dLastUpdate = IniValue_Get("Common", "LastUpdate", "", sUserIniFile).Replace("-", "").Replace("/", "")
             ' Val then CInt, so a missing or non-numeric code becomes 0.
             valrorioCustCode = CInt(Val(IniValue_Get("고객정보", "고객코드", "", sUserIniFile)))
             valrorioFactCode = CInt(Val(IniValue_Get("고객정보", "공장코드", "", sUserIniFile)))

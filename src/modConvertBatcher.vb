@@ -33,9 +33,9 @@ Module modConvertBatcher
         If sSqlBatcher = "" Then Exit Sub
 
         If Not srcDB_Open(BatcherConnString) Then Exit Sub
-        If Not srcRst_Open(sSqlBatcher) Then Exit Sub
+        If Not srcRst_Open(sSqlBatcher) Then GoTo Convert_Exit
 
-        If Not destDB_Open(destConnString) Then Exit Sub
+        If Not destDB_Open(destConnString) Then GoTo Convert_Exit
         ' One Recordset object is reopened and closed for each source row's lookup.
         destRst = New ADODB.Recordset
 
@@ -59,8 +59,8 @@ Module modConvertBatcher
             Call ErrorLog_Write(e, "")
         End Try
         ' Rows flagged by Batcher_DelCheck_Init and not matched by any source row are deleted
-        ' here.
-        Call Batcher_DelCheck_Finalize()
+        ' here. A failed run deletes nothing: rows that it did not clear may still be in the source.
+        If bOnError = False Then Call Batcher_DelCheck_Finalize()
 
 Convert_Exit:
         srcRst_Close()
@@ -275,8 +275,8 @@ Convert_Exit:
                 CStr(iA1) & CStr(iA2) & CStr(iA3) & CStr(iA4) & CStr(iA5) & CStr(iA6) & CStr(iA7)
 
             With destRst
-                destCompareString = Trim$(CStr(.Fields("DateX").Value)) & Trim$(CStr(.Fields("Hogi").Value)) & Trim$(CStr(.Fields("TimeX").Value)) & _
-                    Trim$(CStr(.Fields("bNo").Value)) & Trim$(CStr(.Fields("sNo").Value)) & Trim$(CStr(.Fields("TypeX").Value)) & Trim$(CStr(.Fields("cNo").Value)) & _
+                destCompareString = Trim$(CStr(.Fields("DateX").Value & "")) & Trim$(CStr(.Fields("Hogi").Value & "")) & Trim$(CStr(.Fields("TimeX").Value & "")) & _
+                    Trim$(CStr(.Fields("bNo").Value & "")) & Trim$(CStr(.Fields("sNo").Value & "")) & Trim$(CStr(.Fields("TypeX").Value & "")) & Trim$(CStr(.Fields("cNo").Value & "")) & _
                     .Fields("M3").Value & .Fields("pG1").Value & .Fields("pG2").Value & .Fields("pS1").Value & .Fields("pS2").Value & _
                     .Fields("G1").Value & .Fields("G2").Value & .Fields("G3").Value & .Fields("S1").Value & .Fields("S2").Value & .Fields("S3").Value & _
                     .Fields("C1").Value & .Fields("C2").Value & .Fields("C3").Value & .Fields("W1").Value & .Fields("W2").Value & .Fields("W3").Value & _

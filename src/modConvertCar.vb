@@ -33,9 +33,9 @@ Module modConvertCar
         If sSqlCar = "" Then Exit Sub
 
         If srcDB_Open(CarConnString) = False Then Exit Sub
-        If srcRst_Open(sSqlCar) = False Then Exit Sub
+        If srcRst_Open(sSqlCar) = False Then GoTo ExitRoutine
 
-        If destDB_Open(destConnString) = False Then Exit Sub
+        If destDB_Open(destConnString) = False Then GoTo ExitRoutine
 
         destRst = New ADODB.Recordset
 
@@ -63,7 +63,8 @@ Module modConvertCar
             Call ErrorLog_Write(ex, "")
         End Try
 
-        Call Car_DelCheck_Finalize()
+        ' A failed run deletes nothing: rows that it did not clear may still be in the source.
+        If bOnError = False Then Call Car_DelCheck_Finalize()
 
 ExitRoutine:
 
@@ -284,11 +285,11 @@ ExitRoutine:
 
             With destRst
                 ' Target values are trimmed like the source values, so padding alone does not
-                ' count as a change.
-                destCompareString = Trim(.Fields("CarCode").Value) & _
-                                    Trim(.Fields("CarNumber").Value) & _
-                                    Trim(.Fields("CarEmp").Value) & _
-                                    Trim(.Fields("DriverName").Value)
+                ' count as a change; a NULL reads as "", as it does in the source.
+                destCompareString = Trim(.Fields("CarCode").Value & "") & _
+                                    Trim(.Fields("CarNumber").Value & "") & _
+                                    Trim(.Fields("CarEmp").Value & "") & _
+                                    Trim(.Fields("DriverName").Value & "")
             End With
 
             ' An unchanged row only clears DelCheck. EditDate stays as it was and iUpdateCount is

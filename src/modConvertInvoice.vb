@@ -60,11 +60,11 @@ Module modConvertInvoice
         End If
 
         If srcRst_Open(sSqlInvoice) = False Then
-            Exit Sub
+            GoTo Convert_End
         End If
 
         If destDB_Open(destConnString) = False Then
-            Exit Sub
+            GoTo Convert_End
         End If
 
         destRst = New ADODB.Recordset
@@ -90,8 +90,11 @@ Module modConvertInvoice
             ErrorLog_Write(ex)
         End Try
 
-        ' Runs only after the loop; rows still marked 'Y' had no matching source row.
-        Invoice_DelCheck_Finalize()
+        ' Runs only after the loop; rows still marked 'Y' had no matching source row. A failed run
+        ' deletes nothing: rows that it did not clear may still be in the source.
+        If Not bOnError Then
+            Invoice_DelCheck_Finalize()
+        End If
 
 Convert_End:
         srcRst_Close()
@@ -415,27 +418,27 @@ Convert_End:
 
             With destRst
                 ' Numeric columns compare by their text form, so a stored value that renders
-                ' differently from CStr of the Single counts as a change.
-                destCompareString = Trim(CStr(.Fields("InvoiceDate").Value)) & _
+                ' differently from CStr of the Single counts as a change. A NULL reads as "".
+                destCompareString = Trim(CStr(.Fields("InvoiceDate").Value & "")) & _
                     .Fields("InvoiceNo").Value & _
                     .Fields("PlanNo").Value & _
-                    Trim(CStr(.Fields("OrderNo").Value)) & _
-                    Trim(CStr(.Fields("SendTime").Value)) & _
-                    Trim(CStr(.Fields("ArriveTime").Value)) & _
-                    Trim(CStr(.Fields("CustCode").Value)) & _
-                    Trim(CStr(.Fields("CustName").Value)) & _
-                    Trim(CStr(.Fields("SiteCode").Value)) & _
-                    Trim(CStr(.Fields("SiteName").Value)) & _
-                    Trim(CStr(.Fields("ItemCode").Value)) & _
-                    Trim(CStr(.Fields("ItemName").Value)) & _
-                    Trim(CStr(.Fields("CarCode").Value)) & _
-                    Trim(CStr(.Fields("PrevCarCode").Value)) & _
+                    Trim(CStr(.Fields("OrderNo").Value & "")) & _
+                    Trim(CStr(.Fields("SendTime").Value & "")) & _
+                    Trim(CStr(.Fields("ArriveTime").Value & "")) & _
+                    Trim(CStr(.Fields("CustCode").Value & "")) & _
+                    Trim(CStr(.Fields("CustName").Value & "")) & _
+                    Trim(CStr(.Fields("SiteCode").Value & "")) & _
+                    Trim(CStr(.Fields("SiteName").Value & "")) & _
+                    Trim(CStr(.Fields("ItemCode").Value & "")) & _
+                    Trim(CStr(.Fields("ItemName").Value & "")) & _
+                    Trim(CStr(.Fields("CarCode").Value & "")) & _
+                    Trim(CStr(.Fields("PrevCarCode").Value & "")) & _
                     .Fields("CarCount").Value & _
                     .Fields("ShipRuve").Value & _
                     .Fields("RealRuve").Value & _
                     .Fields("PlantRuve").Value & _
                     .Fields("TotalRuve").Value & _
-                    Trim(CStr(.Fields("PlantNo").Value))
+                    Trim(CStr(.Fields("PlantNo").Value & ""))
             End With
 
             ' Unchanged row: only the deletion mark is cleared, EditDate stays and the row is not

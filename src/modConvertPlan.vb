@@ -52,8 +52,8 @@ Module modConvertPlan
         If sSqlPlan = "" Then Exit Sub
 
         If srcDB_Open(PlanConnString) = False Then Exit Sub
-        If srcRst_Open(sSqlPlan) = False Then Exit Sub
-        If destDB_Open(destConnString) = False Then Exit Sub
+        If srcRst_Open(sSqlPlan) = False Then GoTo GotoCleanup
+        If destDB_Open(destConnString) = False Then GoTo GotoCleanup
 
         destRst = New Recordset
 
@@ -80,7 +80,8 @@ Module modConvertPlan
             'Error
             Call ErrorLog_Write(ex, "")
         End Try
-        Call Plan_DelCheck_Finalize()
+        ' A failed run deletes nothing: rows that it did not clear may still be in the source.
+        If bOnError = False Then Call Plan_DelCheck_Finalize()
 
 GotoCleanup:
 
@@ -323,11 +324,11 @@ GotoCleanup:
             srcCompareString = sPlanDate & iPlanNo & sOrderNo & sShipDate & sCustCode & sCustName & sSiteCode & sSiteName & sItemCode & sItemName & iPlanRuve
             With destRst
                 ' Destination text is trimmed the same way as the source values, so padded stored
-                ' text still compares equal.
-                destCompareString = Trim(.Fields("PlanDate").Value) & .Fields("PlanNo").Value & Trim(.Fields("OrderNo").Value) & _
-                                    Trim(.Fields("ShipDate").Value) & Trim(.Fields("CustCode").Value) & Trim(.Fields("CustName").Value) & _
-                                    Trim(.Fields("SiteCode").Value) & Trim(.Fields("SiteName").Value) & Trim(.Fields("ItemCode").Value) & _
-                                    Trim(.Fields("ItemName").Value) & .Fields("PlanRuve").Value
+                ' text still compares equal; a NULL reads as "", as it does in the source.
+                destCompareString = Trim(.Fields("PlanDate").Value & "") & .Fields("PlanNo").Value & Trim(.Fields("OrderNo").Value & "") & _
+                                    Trim(.Fields("ShipDate").Value & "") & Trim(.Fields("CustCode").Value & "") & Trim(.Fields("CustName").Value & "") & _
+                                    Trim(.Fields("SiteCode").Value & "") & Trim(.Fields("SiteName").Value & "") & Trim(.Fields("ItemCode").Value & "") & _
+                                    Trim(.Fields("ItemName").Value & "") & .Fields("PlanRuve").Value
             End With
 
             ' For an unchanged row, EditDate is left as it was and iUpdateCount is not increased.

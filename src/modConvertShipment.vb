@@ -41,8 +41,8 @@ Module modConvertShipment
 		End If
 
 		If Not srcDB_Open(ShipmentConnString) Then Exit Sub
-		If Not srcRst_Open(sSqlShipment) Then Exit Sub
-		If Not destDB_Open(destConnString) Then Exit Sub
+		If Not srcRst_Open(sSqlShipment) Then GoTo Shipment_Convert_Exit
+		If Not destDB_Open(destConnString) Then GoTo Shipment_Convert_Exit
 
 		destRst = New ADODB.Recordset
 		' Must run before the loop so that rows matched by the loop can clear their flag.
@@ -62,8 +62,9 @@ Module modConvertShipment
 			ErrorLog_Write(ex)
 		End Try
 		' Deletes only flagged rows with PlanDate >= today, so past plans are kept even when they
-		' leave the source.
-		Call Shipment_DelCheck_Finalize()
+		' leave the source. A failed run deletes nothing: rows that it did not clear may still be in
+		' the source.
+		If Not bOnError Then Call Shipment_DelCheck_Finalize()
 Shipment_Convert_Exit:
 		srcRst_Close()
 		srcDB_Close()
@@ -210,10 +211,10 @@ Shipment_Convert_Exit:
 		iUpdateTime = Now
 		Try
 			' Both sides are concatenated in the same field order. Any difference triggers a full
-			' update.
+			' update. A NULL target column reads as "", as it does in the source.
 			srcCompareString = sOrderNo & sShipDate & sCustCode & sCustName & sSiteCode & sSiteName & sItemCode & sItemName & iPlanRuve & iShipRuve & sStartTime & sLastTime & iCarCount & sEndClass
 			With destRst
-				destCompareString = Trim(.Fields("OrderNo").Value) & Trim(.Fields("ShipDate").Value) & Trim(.Fields("CustCode").Value) & Trim(.Fields("CustName").Value) & Trim(.Fields("SiteCode").Value) & Trim(.Fields("SiteName").Value) & Trim(.Fields("ItemCode").Value) & Trim(.Fields("ItemName").Value) & .Fields("PlanRuve").Value & .Fields("ShipRuve").Value & Trim(.Fields("StartTime").Value) & Trim(.Fields("LastTime").Value) & .Fields("CarCount").Value & Trim(.Fields("EndClass").Value)
+				destCompareString = Trim(.Fields("OrderNo").Value & "") & Trim(.Fields("ShipDate").Value & "") & Trim(.Fields("CustCode").Value & "") & Trim(.Fields("CustName").Value & "") & Trim(.Fields("SiteCode").Value & "") & Trim(.Fields("SiteName").Value & "") & Trim(.Fields("ItemCode").Value & "") & Trim(.Fields("ItemName").Value & "") & .Fields("PlanRuve").Value & .Fields("ShipRuve").Value & Trim(.Fields("StartTime").Value & "") & Trim(.Fields("LastTime").Value & "") & .Fields("CarCount").Value & Trim(.Fields("EndClass").Value & "")
 			End With
 			If srcCompareString = destCompareString Then
 				' Unchanged rows only clear the flag. EditDate and the update count stay as they

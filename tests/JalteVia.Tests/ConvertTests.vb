@@ -50,6 +50,47 @@ Public Class ConvertTests
         Assert.Equal(1, Count("wInvoice", "InvoiceDate = '20000101'"))
     End Sub
 
+    ' A NULL target column reads as an empty one: row 3 of every table is updated from the source.
+    <Fact>
+    Public Sub SecondPass_UpdatesRowsWithNullTargetColumns()
+        Databases_Reset()
+        Dim sDir As String = AppDir_New()
+        Pass_Run(sDir)
+        Dim columns As String()() = {
+            New String() {"wCar", "CarCode", "CarEmp", "협력"}, New String() {"wPlan", "PlanNo", "OrderNo", "O3"},
+            New String() {"wShipment", "PlanNo", "OrderNo", "O3"}, New String() {"wInvoice", "InvoiceNo", "OrderNo", "O1"},
+            New String() {"wBatcher", "TimeX", "bNo", "B1"}}
+        For Each c As String() In columns
+            Sql("Valrorio", String.Format("update {0} set {2} = null where {1} = '3'", c))
+        Next
+
+        Pass_Run(sDir)
+
+        For Each c As String() In columns
+            Assert.Equal(c(3), Sql("Valrorio", String.Format("select {2} from {0} where {1} = '3'", c)).Rows(0)(0))
+        Next
+    End Sub
+
+    ' An update that fails on the last source row ends the step as failed: nothing is swept, and the
+    ' row stays.
+    <Theory>
+    <InlineData("Car", "CarCode", "DriverName", "wCar")>
+    <InlineData("Plan", "PlanNo", "OrderNo", "wPlan")>
+    <InlineData("Plan", "PlanNo", "OrderNo", "wShipment")>
+    <InlineData("Invoice", "InvoiceNo", "OrderNo", "wInvoice")>
+    <InlineData("Batcher", "TimeX", "BNo", "wBatcher")>
+    Public Sub FailedUpdate_OfLastRow_DeletesNothing(ByVal sSource As String, ByVal sKey As String, ByVal sField As String, ByVal sTarget As String)
+        Databases_Reset()
+        Dim sDir As String = AppDir_New()
+        Pass_Run(sDir)
+        Sql("Valrorio", "alter table " & sTarget & " modify " & sField & " varchar(5)")
+        Sql("JalteViaSrc", "update " & sSource & " set " & sField & " = 'TOOLONG' where " & sKey & " = '3'")
+
+        Pass_Run(sDir)
+
+        Assert.Equal(3, Count(sTarget, Customer))
+    End Sub
+
     ' Only a customer file with 고객명 and 공장명 and Convert=Y is converted.
     <Fact>
     Public Sub CustomerFile_WithoutNames_OrNotConvertY_IsSkipped()

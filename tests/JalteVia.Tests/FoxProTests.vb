@@ -79,13 +79,15 @@ Public Class FoxProTests
         Databases_Reset()
         Dim sDir As String = AppDir_New(True)
         Dim sHost As String = Fox2Plus_Setup(sDir)
-        File.WriteAllText(Path.Combine(sHost, "stale.txt"), "")
+        File.WriteAllText(Path.Combine(sHost, "stale.dbf"), "")
+        File.WriteAllText(Path.Combine(sHost, "notes.txt"), "")
         Customer_Write(sDir, "Fox", 201, "FoxPro30", sHost)
 
         Pass_Run(sDir)
 
         Assert.True(File.Exists(Path.Combine(sHost, "PLAN.DBF")))
-        Assert.False(File.Exists(Path.Combine(sHost, "stale.txt")))
+        Assert.False(File.Exists(Path.Combine(sHost, "stale.dbf")))
+        Assert.True(File.Exists(Path.Combine(sHost, "notes.txt")))
         Converted(201)
     End Sub
 

@@ -1,7 +1,7 @@
 Public Class LogTests
 
     ' The service's file of today in sDir\sFolder; the listener names it after the host's exe.
-    Private Shared Function Today(ByVal sDir As String, ByVal sFolder As String) As String
+    Friend Shared Function Today(ByVal sDir As String, ByVal sFolder As String) As String
         Dim sFile As String = Path.Combine(sDir, sFolder, "mono-service-" & Now.ToString("yyyy-MM-dd") & ".log")
         Return If(File.Exists(sFile), File.ReadAllText(sFile), "")
     End Function
