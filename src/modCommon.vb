@@ -232,7 +232,7 @@ Module modCommon
                 Err.Clear()
 
                 '1. 변환대상 유저이면 변환수행 설정 조건 체크
-                If .Item(iCnt).SubItems(2).Text = "Y" Then
+                If .Item(iCnt).SubItems(col_Convert).Text = "Y" Then
 
                     iInsertCount = 0
                     iUpdateCount = 0
@@ -258,7 +258,7 @@ Module modCommon
 
                     ' Global, so every trace and error line written during this customer carries
                     ' this name.
-                    sValrorioUserName = .Item(iCnt).SubItems(1).Text
+                    sValrorioUserName = .Item(iCnt).SubItems(col_UserName).Text
 
                     TraceLog_Write("", "")
                     ConvertResult_Display("cStart", sValrorioUserName)

@@ -114,7 +114,7 @@ Convert_Exit:
             Select Case sdbType_Target
                 ' Access needs the "Delete table.* From table" form, and other targets take
                 ' "Delete table".
-                Case "Access"
+                Case db_Access
                     strSql = "Delete wBatcher.*  From wBatcher "
                 Case Else
                     strSql = "Delete wBatcher "

@@ -129,7 +129,7 @@ ExitRoutine:
         Try
             ' Access needs the "Delete wCar.* From wCar" form; other targets take "Delete wCar".
             Select Case sdbType_Target
-                Case "Access"
+                Case db_Access
 
                     strSql = "Delete wCar.* " & _
                              " From wCar "

@@ -159,7 +159,7 @@ Convert_End:
     Private Sub Invoice_DelCheck_Finalize()
         Try
             ' Access needs the "wInvoice.* From" form; other targets take the plain Delete.
-            If sdbType_Target = "Access" Then
+            If sdbType_Target = db_Access Then
                 strSql = "Delete wInvoice.*  From wInvoice "
             Else
                 strSql = "Delete wInvoice "

@@ -138,7 +138,7 @@ GotoCleanup:
     Private Sub Plan_DelCheck_Finalize()
         Try
             Select Case sdbType_Target
-                Case "Access"
+                Case db_Access
                     ' Access needs the "Delete table.* From table" form. Other targets take
                     ' "Delete table".
                     strSql = "Delete wPlan.*  From wPlan "

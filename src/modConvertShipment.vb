@@ -98,7 +98,7 @@ Shipment_Convert_Exit:
 	Private Sub Shipment_DelCheck_Finalize()
 		Try
 			Select Case sdbType_Target
-				Case "Access"
+				Case db_Access
 					strSql = "Delete wShipment.*  From wShipment "
 				Case Else
 					strSql = "Delete wShipment "
