@@ -109,10 +109,10 @@ Module modCommon
         sToday = Now.ToString("yyyyMMdd")
 
 
-        '4.4.고객정보(valrorioCustomer) Select
+        '고객정보(valrorioCustomer) Select
         ValrorioCustomer_Get()
 
-        '4.6.전체데이터 Convert
+        '전체데이터 Convert
         AllData_Convert()
         Dim sVersion As String
 
@@ -218,7 +218,7 @@ Module modCommon
 
     End Sub
 
-    '4.6.전체데이터 Convert
+    '전체데이터 Convert
     Public Sub AllData_Convert()
         Dim iCnt As Integer
         With lvwFactory.Items
@@ -262,7 +262,7 @@ Module modCommon
 
                     TraceLog_Write("", "")
                     ConvertResult_Display("cStart", sValrorioUserName)
-                    '4.6.3. **** 전체 제품 화물 실행건수 *********
+                    '**** 전체 제품 화물 실행건수 *********
                     'Car(제품)
                     'Car(제품) : 고객정보  Cursor...
                     'sUserIni : UserConfig\고객-공장 명으로 저장된 파일명.
@@ -303,7 +303,7 @@ Module modCommon
 
                     ConvertResult_Display("cEnd", sValrorioUserName)
 
-                    '3.6. ***** 마지막 변환일시 변경로직 ******
+                    '***** 마지막 변환일시 변경로직 ******
                     If sToday <> sPrevDay Then
                         IniValue_Set("Common", "LastUpdate", Now.ToString("yyyy-MM-dd"), sUserIniFile)
                     End If
@@ -326,7 +326,7 @@ Module modCommon
 
 #Region "Convert : Foxpro --> SqlServer"
     Private Sub Convert_Fox2Plus()
-        '2. Foxpro -> SqlServer 변환. >> foxpro(D/B) : 기존폴더에 SqlServer화일(DBF) 갱신
+        'Foxpro -> SqlServer 변환. >> foxpro(D/B) : 기존폴더에 SqlServer화일(DBF) 갱신
         Dim sDestFileName As String
         Dim iShellRtn As Long
         Dim strFile As String
@@ -336,7 +336,7 @@ Module modCommon
         If bSourceConverted = True Then Exit Sub
 
         Try
-            '2.1. Access(대상폴더/*.dbf) 삭제 : Mass Copy(파일전송) Object-SqlServer 화일(DBF) Source : foxpro(DB) 기존화일구조 : conv_ + (대상폴더-1 Level) Copy From
+            'Access(대상폴더/*.dbf) 삭제 : Mass Copy(파일전송) Object-SqlServer 화일(DBF) Source : foxpro(DB) 기존화일구조 : conv_ + (대상폴더-1 Level) Copy From
             ' Only the dBase tables go; an empty Host names no folder, and nothing is deleted.
             strFile = sdbHost_Source & "\*.dbf"
             strFile = If(sdbHost_Source = "", "", Dir(strFile))
@@ -346,7 +346,7 @@ Module modCommon
                 strFile = Dir()
             End While
 
-            '2.2. Foxpro 변환. : Fox2Plus.exe Exec.(Fox->SqlServer 변환프로그램)
+            'Foxpro 변환. : Fox2Plus.exe Exec.(Fox->SqlServer 변환프로그램)
             strExecute = sAppPath & "\Fox2Plus.exe"
             ' Hidden and waited on. With Wait set to True, Shell returns 0 once the program has
             ' exited.
@@ -515,7 +515,7 @@ Module modCommon
         Dim retStr As String = ""
 
         Try
-            '1.1.1. Config.ini 파일 JalteVia Section 읽기
+            'Config.ini 파일 JalteVia Section 읽기
             'DataConvert 주기
             iConvertInterval = CInt(Val(IniValue_Get("Common", "ConvertInterval", "", sIniFilename)))
             If iConvertInterval > 60 Then
@@ -527,16 +527,16 @@ Module modCommon
             iConvertInterval = iConvertInterval * 1000
 
             sAdminEMail = IniValue_Get("관리자", "EMail", "", sIniFilename)
-            '1.1.2. Config.ini 파일 Administrator Section 읽기
+            'Config.ini 파일 Administrator Section 읽기
             'EMail Address
             sAdminTelNum = IniValue_Get("관리자", "휴대폰", "", sIniFilename)
             'Admin Telephon Num.
 
-            '5.1.2. targetDB(sqlserver)
+            'targetDB(sqlserver)
             '1.	target DB(SqlServer) 접속 = > Source DB : File(DBF).
             '2.	작업DB Alter (Set Database=Valrorio)
 
-            ''1.2. Source, Destination DB info 읽기.
+            'Source, Destination DB info 읽기.
             'Plus DB
             destConnString = ConnectionString_Get("Target", sIniFilename, "Database")
             ' Only exact, empty "key=;" pieces with this casing are filled. These are the
