@@ -777,7 +777,7 @@ Module modCommon
 
         ' Val, then CInt. Only 1 enables deletion, and a missing key counts as 1.
         iDelFlag = CInt(Val(IniValue_Get("Log", "Delete", "1", sIniFilename)))
-        If iDelFlag <> "1" Then Exit Sub '1 : Auto Delete, 0 : 미삭제.
+        If iDelFlag <> 1 Then Exit Sub '1 : Auto Delete, 0 : 미삭제.
 
         iBackupTerm = CInt(Val(IniValue_Get("Log", "BackupTerm", "30", sIniFilename)))
         ' Never fewer than 7 days. Examples: BackupTerm 3 becomes 7; with the default of 30, files

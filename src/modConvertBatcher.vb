@@ -269,14 +269,14 @@ Convert_Exit:
             ' field leads to a full update.
             srcCompareString = sDateX & sHogi & sTimeX & _
                 sbNo & ssNo & sTypeX & scNo & _
-                CStr(iM3) & CStr(ipG1) & CStr(ipG2) & CStr(ipS1) & CStr(ipS2) & _
-                CStr(iG1) & CStr(iG2) & CStr(iG3) & CStr(iS1) & CStr(iS2) & CStr(iS3) & _
-                CStr(iC1) & CStr(iC2) & CStr(iC3) & CStr(iW1) & CStr(iW2) & CStr(iW3) & _
-                CStr(iA1) & CStr(iA2) & CStr(iA3) & CStr(iA4) & CStr(iA5) & CStr(iA6) & CStr(iA7)
+                iM3 & ipG1 & ipG2 & ipS1 & ipS2 & _
+                iG1 & iG2 & iG3 & iS1 & iS2 & iS3 & _
+                iC1 & iC2 & iC3 & iW1 & iW2 & iW3 & _
+                iA1 & iA2 & iA3 & iA4 & iA5 & iA6 & iA7
 
             With destRst
-                destCompareString = Trim$(CStr(.Fields("DateX").Value & "")) & Trim$(CStr(.Fields("Hogi").Value & "")) & Trim$(CStr(.Fields("TimeX").Value & "")) & _
-                    Trim$(CStr(.Fields("bNo").Value & "")) & Trim$(CStr(.Fields("sNo").Value & "")) & Trim$(CStr(.Fields("TypeX").Value & "")) & Trim$(CStr(.Fields("cNo").Value & "")) & _
+                destCompareString = Trim$(.Fields("DateX").Value & "") & Trim$(.Fields("Hogi").Value & "") & Trim$(.Fields("TimeX").Value & "") & _
+                    Trim$(.Fields("bNo").Value & "") & Trim$(.Fields("sNo").Value & "") & Trim$(.Fields("TypeX").Value & "") & Trim$(.Fields("cNo").Value & "") & _
                     .Fields("M3").Value & .Fields("pG1").Value & .Fields("pG2").Value & .Fields("pS1").Value & .Fields("pS2").Value & _
                     .Fields("G1").Value & .Fields("G2").Value & .Fields("G3").Value & .Fields("S1").Value & .Fields("S2").Value & .Fields("S3").Value & _
                     .Fields("C1").Value & .Fields("C2").Value & .Fields("C3").Value & .Fields("W1").Value & .Fields("W2").Value & .Fields("W3").Value & _

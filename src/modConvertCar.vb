@@ -102,8 +102,6 @@ ExitRoutine:
     ''' </summary>
     Private Sub Car_DelCheck_Init()
 
-        Dim ex As Exception
-
         Try
             strSql = "update wCar " & _
                      " set DelCheck = 'Y'" & _
@@ -112,7 +110,7 @@ ExitRoutine:
 
             destDBConn.Execute(strSql)
 
-        Catch ex
+        Catch ex As Exception
             Call ErrorLog_Write(ex, strSql)
         End Try
 
@@ -123,8 +121,6 @@ ExitRoutine:
     ''' 'Y' had no matching CarCode in the source and is removed.
     ''' </summary>
     Private Sub Car_DelCheck_Finalize()
-
-        Dim ex As Exception
 
         Try
             ' Access needs the "Delete wCar.* From wCar" form; other targets take "Delete wCar".
@@ -149,7 +145,7 @@ ExitRoutine:
             ' The second argument receives the number of rows deleted, which becomes iDeleteCount.
             destDBConn.Execute(strSql, iDeleteCount)
 
-        Catch ex
+        Catch ex As Exception
             Call ErrorLog_Write(ex, strSql)
         End Try
 

@@ -148,7 +148,7 @@ Convert_End:
                      " set DelCheck = 'Y' " & _
                      "where valrorioCustCode = " & valrorioCustCode & _
                      " and valrorioFactCode = " & valrorioFactCode & _
-                     " and InvoiceDate >= '" & iToday.ToString("yyyy-MM-dd").Replace("-", "") & "'"
+                     " and InvoiceDate >= '" & iToday.ToString("yyyyMMdd") & "'"
             destDBConn.Execute(strSql, , -1)
 
         Catch ex As Exception
@@ -409,36 +409,36 @@ Convert_End:
                  sItemName & _
                  sCarCode & _
                  sPrevCarCode & _
-                 CStr(iCarCount) & _
-                 CStr(iShipRuve) & _
-                 CStr(iRealRuve) & _
-                 CStr(iPlantRuve) & _
-                 CStr(iTotalRuve) & _
+                 iCarCount & _
+                 iShipRuve & _
+                 iRealRuve & _
+                 iPlantRuve & _
+                 iTotalRuve & _
                  sPlantNo
 
             With destRst
                 ' Numeric columns compare by their text form, so a stored value that renders
                 ' differently from CStr of the Single counts as a change. A NULL reads as "".
-                destCompareString = Trim(CStr(.Fields("InvoiceDate").Value & "")) & _
+                destCompareString = Trim(.Fields("InvoiceDate").Value & "") & _
                     .Fields("InvoiceNo").Value & _
                     .Fields("PlanNo").Value & _
-                    Trim(CStr(.Fields("OrderNo").Value & "")) & _
-                    Trim(CStr(.Fields("SendTime").Value & "")) & _
-                    Trim(CStr(.Fields("ArriveTime").Value & "")) & _
-                    Trim(CStr(.Fields("CustCode").Value & "")) & _
-                    Trim(CStr(.Fields("CustName").Value & "")) & _
-                    Trim(CStr(.Fields("SiteCode").Value & "")) & _
-                    Trim(CStr(.Fields("SiteName").Value & "")) & _
-                    Trim(CStr(.Fields("ItemCode").Value & "")) & _
-                    Trim(CStr(.Fields("ItemName").Value & "")) & _
-                    Trim(CStr(.Fields("CarCode").Value & "")) & _
-                    Trim(CStr(.Fields("PrevCarCode").Value & "")) & _
+                    Trim(.Fields("OrderNo").Value & "") & _
+                    Trim(.Fields("SendTime").Value & "") & _
+                    Trim(.Fields("ArriveTime").Value & "") & _
+                    Trim(.Fields("CustCode").Value & "") & _
+                    Trim(.Fields("CustName").Value & "") & _
+                    Trim(.Fields("SiteCode").Value & "") & _
+                    Trim(.Fields("SiteName").Value & "") & _
+                    Trim(.Fields("ItemCode").Value & "") & _
+                    Trim(.Fields("ItemName").Value & "") & _
+                    Trim(.Fields("CarCode").Value & "") & _
+                    Trim(.Fields("PrevCarCode").Value & "") & _
                     .Fields("CarCount").Value & _
                     .Fields("ShipRuve").Value & _
                     .Fields("RealRuve").Value & _
                     .Fields("PlantRuve").Value & _
                     .Fields("TotalRuve").Value & _
-                    Trim(CStr(.Fields("PlantNo").Value & ""))
+                    Trim(.Fields("PlantNo").Value & "")
             End With
 
             ' Unchanged row: only the deletion mark is cleared, EditDate stays and the row is not
