@@ -60,14 +60,14 @@ Public Class JalteViaService
         ' 서비스를 시작할 수 있도록 코드를 추가합니다.
         modCommon.Application_Init()
 
-        Dim sVal As String
+        Dim sVersion As String
 
         ' Start and stop entries use the same "name (Ver:version)" label, so each start in the log
         ' can be paired with its stop.
-        sVal = My.Application.Info.AssemblyName & " (Ver:" & System.Windows.Forms.Application.ProductVersion & ")"
+        sVersion = My.Application.Info.AssemblyName & " (Ver:" & System.Windows.Forms.Application.ProductVersion & ")"
 
         modCommon.TraceLog_Write("", "", 0, "")
-        modCommon.TraceLog_Write("※※ 프로그램 시작:" & sVal, "", 0, "")
+        modCommon.TraceLog_Write("※※ 프로그램 시작:" & sVersion, "", 0, "")
 
         ' The flag is set before the thread starts, so it is already True when the thread begins.
         bWorking = True
@@ -82,12 +82,12 @@ Public Class JalteViaService
             th.Abort()
         End SyncLock
 
-        Dim sVal As String
+        Dim sVersion As String
 
-        sVal = My.Application.Info.AssemblyName & " (Ver:" & System.Windows.Forms.Application.ProductVersion & ")"
+        sVersion = My.Application.Info.AssemblyName & " (Ver:" & System.Windows.Forms.Application.ProductVersion & ")"
 
         modCommon.TraceLog_Write("", "", 0, "")
-        modCommon.TraceLog_Write("※※ 프로그램 종료:" & sVal, "", 0, "")
+        modCommon.TraceLog_Write("※※ 프로그램 종료:" & sVersion, "", 0, "")
 
         ' 서비스를 중지시키기 위한 종료 코드를 추가합니다.
     End Sub

@@ -24,23 +24,23 @@ Public Class frmJalteVia
 
     Private Sub frmJalteVia_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Application_Init()
-        Dim sProdctNm As String
-        sProdctNm = My.Application.Info.AssemblyName & " (Ver:" & Application.ProductVersion & ")"
+        Dim sVersion As String
+        sVersion = My.Application.Info.AssemblyName & " (Ver:" & Application.ProductVersion & ")"
         TraceLog_Write("", "", 0, "")
-        TraceLog_Write("※※ 프로그램 시작:" & sProdctNm, "", 0, "")
+        TraceLog_Write("※※ 프로그램 시작:" & sVersion, "", 0, "")
     End Sub
 
     Private Sub btnExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExit.Click
-        Dim sProdctNm As String
+        Dim sVersion As String
 
         bWorking = False
         tmrConvert.Stop()
 
-        sProdctNm = My.Application.Info.AssemblyName & " (Ver:" & Application.ProductVersion & ")"
+        sVersion = My.Application.Info.AssemblyName & " (Ver:" & Application.ProductVersion & ")"
 
         ' End stops the process at once without closing events, so log first.
         TraceLog_Write("", "", 0, "")
-        TraceLog_Write("※※ 프로그램 종료:" & sProdctNm, "", 0, "")
+        TraceLog_Write("※※ 프로그램 종료:" & sVersion, "", 0, "")
         End
     End Sub
 

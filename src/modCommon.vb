@@ -180,7 +180,7 @@ Module modCommon
 
     Public Sub ValrorioCustomer_Get()
 
-        Dim sValrorioUserName As String = ""
+        Dim sFileName As String = ""
         Dim iIndex As Integer
         Dim sConvertYN As String
 
@@ -188,11 +188,11 @@ Module modCommon
             lvwFactory.Items.Clear()
             ' Dir with a pattern returns the first match. Dir() with no argument, further down,
             ' continues the same listing.
-            sValrorioUserName = Dir(sAppPath & "\UserConfig\" & "*.ini")
-            While sValrorioUserName <> ""
+            sFileName = Dir(sAppPath & "\UserConfig\" & "*.ini")
+            While sFileName <> ""
 
                 '대상파일명을 array에 추가...and file item을 listview에 추가...
-                sUserIniFile = sAppPath & "\UserConfig\" & sValrorioUserName
+                sUserIniFile = sAppPath & "\UserConfig\" & sFileName
                 valrorioCustName = IniValue_Get("고객정보", "고객명", "", sUserIniFile)
                 valrorioFactName = IniValue_Get("고객정보", "공장명", "", sUserIniFile)
                 sConvertYN = IniValue_Get("Common", "Convert", "", sUserIniFile)
@@ -201,8 +201,8 @@ Module modCommon
                 ' converted.
                 If valrorioCustName <> "" And valrorioFactName <> "" Then
                     ' Removes every ".ini" in the name, in any case.
-                    sValrorioUserName = Replace(sValrorioUserName, ".ini", "", , , CompareMethod.Text)
-                    iIndex = lvwFactory.Items.Add(sValrorioUserName).Index
+                    sFileName = Replace(sFileName, ".ini", "", , , CompareMethod.Text)
+                    iIndex = lvwFactory.Items.Add(sFileName).Index
                     With lvwFactory.Items.Item(iIndex).SubItems
                         .Add(valrorioCustName & "-" & valrorioFactName)
                         .Add(sConvertYN)
@@ -210,10 +210,10 @@ Module modCommon
                 End If
 
 
-                sValrorioUserName = Dir()  '다음파일명 확인
+                sFileName = Dir()  '다음파일명 확인
             End While
         Catch ex As Exception
-            ErrorLog_Write(ex, sValrorioUserName)
+            ErrorLog_Write(ex, sFileName)
         End Try
 
     End Sub
@@ -667,7 +667,7 @@ Module modCommon
 
         Dim Ret As Integer
         Dim iniValue As String = ""
-        Dim Credential As String = ""
+        Dim sValue As String = ""
         Dim iPos As Integer
 
         Try
@@ -675,14 +675,14 @@ Module modCommon
             iniValue = Space(2048)
             Ret = GetPrivateProfileString(sSection, sKey, sDefault, iniValue, Len(iniValue), sFilename)
 
-            Credential = Trim(iniValue.ToString.Replace(vbNullChar, ""))
-            If Not Credential Is Nothing Then
+            sValue = Trim(iniValue.ToString.Replace(vbNullChar, ""))
+            If Not sValue Is Nothing Then
                 ' Everything from the last ";" on is dropped, unless the ";" is the first
                 ' character. Example: "a;b;" becomes "a;b", and "x ;note" becomes "x " with the
                 ' trailing space kept.
-                iPos = Credential.LastIndexOf(";")
+                iPos = sValue.LastIndexOf(";")
                 If iPos > 0 Then
-                    Credential = Left(Credential, iPos)
+                    sValue = Left(sValue, iPos)
                 End If
             Else
                 Console.WriteLine("설정값이 없음")
@@ -691,7 +691,7 @@ Module modCommon
             ErrorLog_Write(ex, iniValue)
         End Try
 
-        Return Credential
+        Return sValue
     End Function
 
     '년월일관련 문자열을 해당일의 날짜로 변환해주는 기능.
@@ -816,7 +816,7 @@ Module modCommon
 
     '## Log 기록 ##
     'sErrDesc:MS에러, sErrMsg:valrorioMsg, sLogValue:레코드관련, sLogStep : 작업단계(고객명/공장명/변환단계)
-    Public Sub TraceLog_Write(ByVal sLogStep As String, Optional ByVal sLogValue As String = "", Optional ByVal sErrCode As Integer = 0, Optional ByVal sErrDesc As String = "")
+    Public Sub TraceLog_Write(ByVal sLogStep As String, Optional ByVal sLogValue As String = "", Optional ByVal iErrCode As Integer = 0, Optional ByVal sErrDesc As String = "")
         Dim sTimeFormat As String
         Dim sRtnValue As String
         Dim dToday As Date
@@ -846,10 +846,10 @@ Module modCommon
         '---------------------------------
         '에러 발생시 로그화일 : Error Logfile Backup
         '---------------------------------
-        If sErrCode <> 0 Then
+        If iErrCode <> 0 Then
             tlLogFile.WriteLine("")
             tlErrLogFile.WriteLine("")
-            sRtnValue = sTimeFormat & vbTab & sValrorioUserName & " : (" & sErrCode & ") " & sErrDesc
+            sRtnValue = sTimeFormat & vbTab & sValrorioUserName & " : (" & iErrCode & ") " & sErrDesc
             Debug.Print(sRtnValue)
 
             tlLogFile.WriteLine(sRtnValue, "ErrMsg")

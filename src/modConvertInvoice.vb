@@ -221,7 +221,7 @@ Convert_End:
                     sOrderNo = Trim(CStr(.Fields("OrderNo").Value))
                 End If
                 If IsDBNull(.Fields("SendTime").Value) = False Then
-                    sSendTime = Trim(CStr(.Fields("SEndTime").Value))
+                    sSendTime = Trim(CStr(.Fields("SendTime").Value))
                     sSendTime = sSendTime.Replace(":", "")
                 End If
                 If IsDBNull(.Fields("ArriveTime").Value) = False Then
