@@ -578,7 +578,7 @@ Module modCommon
 
         Try
             'sDbSection = "Database" : AppConfig = "Database", UserConfig = "고객정보" Section.
-            '1) dbType(Access, MsSql, Corcle, FoxPro30)
+            '1) dbType(Access, MsSql, Oracle, FoxPro30)
             sValue = IniValue_Get(sSection, "dbType", "", sIniFile)
             ' Keeps the old local value when the key is empty. Each of these reads follows that
             ' pattern.
